@@ -2,7 +2,7 @@ Imports System.IO
 
 Namespace BELMELIN
 Module Module1
-    Dim db As New clsdb(My.Settings.ConnINT, My.Settings.ConnPROD)
+    Dim db As New OfficeTemplateTransfer.TemplateDatabase(My.Settings.ConnINT, My.Settings.ConnPROD)
 
     Sub Main()
         Call Verarbeiten()
@@ -17,7 +17,7 @@ Module Module1
                 Globals.Journal.Insert_RunJOurnal("Express ausgelöst durch: " & ExpressUser)
             End If
             If db.Check_Run = True Then
-                Dim dms As New clsdms(My.Settings.ConnINT, My.Settings.ConnPROD)
+                Dim dms As New OfficeTemplateTransfer.TemplateTransfer(My.Settings.ConnINT, My.Settings.ConnPROD)
                 dms.Get_Vorlagen()
                 If dms.Check_Import_Vorlagen Then
                     count = dms.Import_Vorlagen()

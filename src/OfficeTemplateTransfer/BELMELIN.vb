@@ -8,7 +8,7 @@ Public Class BELMELIN
 
     Private WithEvents CheckTimer As New System.Timers.Timer
     Private WithEvents CheckTimerIntervall As New System.Timers.Timer
-    Dim db As New TemplateDatabase(My.Settings.ConnINT, My.Settings.ConnINT)
+    Dim db As New TemplateDatabase(My.Settings.ConnINT, My.Settings.ConnProd)
     Dim timerstopped As Boolean = False
     Private components As System.ComponentModel.IContainer
 

@@ -139,7 +139,7 @@ Public Class TemplateTransfer
 
             Dim out As New FileStream(file, FileMode.OpenOrCreate, FileAccess.Write)
 
-            out.Write(b_array, 0, upperBound)
+            out.Write(b_array, 0, upperBound + 1)
             out.Close()
             out = Nothing
 
@@ -257,7 +257,7 @@ Public Class TemplateTransfer
                     cls.iFreigabe_durch = CInt(obj(2))
                     cls.iMutierer = 9998
                     cls.iOffice_vorlagenr = cls.iOffice_vorlage_dateinr
-                    cls.sDateiname = CStr(obj(3))
+                    cls.sDateiname = CStr(obj(5))
                     Try
                         anwendungnr = obj(6)
                     Catch ex As Exception
@@ -332,7 +332,7 @@ Public Class TemplateTransfer
 
             Dim img As New FileStream(dokumentname, FileMode.OpenOrCreate, FileAccess.Read)
 
-            Dim b_array(img.Length) As Byte
+            Dim b_array(img.Length - 1) As Byte
             Dim dsize As New IO.FileInfo(dokumentname)
 
             file = dsize.Name

@@ -24,11 +24,13 @@ CREATE TABLE office_vorlage_datei (
     dateiname varchar(255)
 );
 
--- Schedule state: the interval in ms, the next run date, a pending express user.
+-- Schedule state: the interval in ms, the next run date, a pending express user, and whether
+-- a handed-out express request still waits for its run.
 CREATE TABLE uebernahme_status (
     intervall int NOT NULL,
     naechster_lauf timestamp NOT NULL,
-    express_user varchar(100) NOT NULL
+    express_user varchar(100) NOT NULL,
+    express_lauf boolean NOT NULL DEFAULT false
 );
 INSERT INTO uebernahme_status VALUES (60000, localtimestamp(0), '');
 
@@ -55,7 +57,8 @@ BEGIN
     WHEN 1 THEN
         SELECT intervall INTO result FROM uebernahme_status;
     WHEN 2 THEN
-        SELECT CASE WHEN naechster_lauf <= localtimestamp THEN 'True' ELSE 'False' END INTO result FROM uebernahme_status;
+        SELECT CASE WHEN naechster_lauf <= localtimestamp OR express_lauf THEN 'True' ELSE 'False' END INTO result FROM uebernahme_status;
+        UPDATE uebernahme_status SET express_lauf = false;
     WHEN 3 THEN
         UPDATE uebernahme_status
         SET naechster_lauf = naechster_lauf + (floor(extract(epoch FROM localtimestamp - naechster_lauf) / 86400) + 1) * interval '1 day'
@@ -66,7 +69,7 @@ BEGIN
         INSERT INTO mail_ausgang (typ, anzahl, inhalt) VALUES (fnkt - 5, param1::int, param2);
     WHEN 20 THEN
         SELECT express_user INTO result FROM uebernahme_status FOR UPDATE;
-        UPDATE uebernahme_status SET express_user = '';
+        UPDATE uebernahme_status SET express_user = '', express_lauf = express_lauf OR result <> '';
     WHEN 21 THEN
         UPDATE office_vorlage SET dokversion = param2 WHERE office_vorlagenr = param1::int;
     ELSE

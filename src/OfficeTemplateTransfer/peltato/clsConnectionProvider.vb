@@ -30,7 +30,7 @@ End Class
 ''' Base of the table classes: the connection provider they run on.
 ''' </summary>
 Public MustInherit Class clsDBInteractionBase
-    Public cpMainConnectionProvider As clsConnectionProvider
+    Public Property cpMainConnectionProvider As clsConnectionProvider
 
     ''' <summary>
     ''' Fills a table from the statement, with SqlTypes values so that NULL stays Null.

@@ -8,10 +8,16 @@ Namespace OfficeTemplateTransfer.peltato
 Public Class clsOffice_Vorlage_Datei
     Inherits clsDBInteractionBase
 
-    Public iOffice_vorlage_dateinr, iOffice_vorlagenr, iFreigabe_durch, iMutierer As SqlInt32
-    Public bAktiv, bFreigegeben As SqlBoolean
-    Public daFragabe_am, daUebernahme_produktion, daMutiert_am As SqlDateTime
-    Public sDateiname As SqlString
+    Public Property iOffice_vorlage_dateinr As SqlInt32
+    Public Property iOffice_vorlagenr As SqlInt32
+    Public Property bAktiv As SqlBoolean
+    Public Property bFreigegeben As SqlBoolean
+    Public Property daFragabe_am As SqlDateTime
+    Public Property iFreigabe_durch As SqlInt32
+    Public Property daUebernahme_produktion As SqlDateTime
+    Public Property iMutierer As SqlInt32
+    Public Property daMutiert_am As SqlDateTime
+    Public Property sDateiname As SqlString
 
     Private Function Command(ByVal sql As String) As SqlCommand
         Dim cmd As New SqlCommand(sql, cpMainConnectionProvider.DBConnection)

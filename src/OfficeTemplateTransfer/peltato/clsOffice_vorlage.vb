@@ -8,7 +8,7 @@ Namespace OfficeTemplateTransfer.peltato
 Public Class clsOffice_vorlage
     Inherits clsDBInteractionBase
 
-    Public iOffice_vorlagenr As SqlInt32
+    Public Property iOffice_vorlagenr As SqlInt32
 
     Public Function SelectOne() As DataTable
         Dim cmd As New SqlCommand("SELECT * FROM office_vorlage WHERE office_vorlagenr = @office_vorlagenr", cpMainConnectionProvider.DBConnection)

@@ -71,7 +71,8 @@ Class Session
                 End Try
                 Send()
             Loop
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is EndOfStreamException
+        Catch
+            ' The client went away: the session ends.
         Finally
             If pg IsNot Nothing Then pg.Dispose()
             client.Close()

@@ -87,9 +87,11 @@ Public Class JobTests
     Public Sub ExpressRequest_RunsATransferAndLeavesTheSchedule()
         Reset(3600000, Tomorrow)
         AddTemplate(30, "express.dotx", {5, 6})
-        Query(Prod, "UPDATE uebernahme_status SET express_user = 'tester'")
+        Query(Prod, "ALTER TABLE uebernahme_status RENAME express_user TO express_benutzer")
         Dim service = StartService(300)
         Try
+            Threading.Thread.Sleep(1000)
+            Query(Prod, "ALTER TABLE uebernahme_status RENAME express_benutzer TO express_user; UPDATE uebernahme_status SET express_user = 'tester'")
             Assert.True(WaitFor(Function() Mails().Rows.Count = 2))
         Finally
             EndService(service)
@@ -97,6 +99,26 @@ Public Class JobTests
         Assert.Contains("Express ausgelöst durch: tester", Journals().Rows(0)("laufjournal"))
         Assert.Equal(New Byte() {5, 6}, Value(Prod, "SELECT datei FROM office_vorlage_datei WHERE office_vorlagenr = 30"))
         Assert.Equal(Tomorrow, NextRun())
+    End Sub
+
+    <Fact>
+    Public Sub ExpressRequest_DuringAScheduledRun_WaitsForItsEnd()
+        Reset(300, Due)
+        AddTemplate(31, "lang.docx", {3})
+        Query(Prod, "UPDATE uebernahme_status SET express_user = 'tester'")
+        Using lock As New SqlConnection(Prod & ";Pooling=false")
+            lock.Open()
+            Call New SqlCommand("BEGIN; LOCK TABLE office_vorlage_datei", lock).ExecuteNonQuery()
+            Dim service = StartService(700)
+            Try
+                Threading.Thread.Sleep(1500)
+                Call New SqlCommand("COMMIT", lock).ExecuteNonQuery()
+                Assert.True(WaitFor(Function() Value(Prod, "SELECT count(*) FROM uebernahme_journal WHERE laufjournal LIKE '%tester%'") > 0))
+            Finally
+                EndService(service)
+            End Try
+        End Using
+        Assert.Equal(0, Value(Prod, "SELECT count(*) FROM uebernahme_journal WHERE laufjournal LIKE '%Fehler%'"))
     End Sub
 
     <Fact>
@@ -135,10 +157,11 @@ Public Class JobTests
         Reset(3600000, Due)
         Dim bytes = New Byte(199999) {}
         Call New Random(1).NextBytes(bytes)
-        AddTemplate(50, "einmal.xltx", bytes)
+        AddTemplate(50, "einmal, neu.xltx", bytes)
         BELMELIN.Module1.Main()
         Assert.Equal(bytes, Value(Prod, "SELECT datei FROM office_vorlage_datei WHERE office_vorlagenr = 50"))
         Assert.Contains("Anzahl importierte Vorlagen:  1", Journals().Rows(0)("laufjournal"))
+        Assert.Equal("einmal, neu.xltx", Value(Prod, "SELECT dateiname FROM office_vorlage_datei"))
         Assert.Equal(10, Value(Prod, "SELECT anwendungnr FROM office_vorlage"))
         Assert.True(NextRun() > Now)
         Assert.Empty(Directory.GetFiles(Folder))
@@ -151,6 +174,9 @@ Public Class JobTests
         Dim service = StartService(3600000)
         Try
             Assert.True(WaitFor(Function() Journals().Rows.Count >= 2))
+            Query(Int, "UPDATE office_vorlage_datei SET freigabe_durch = 5, uebernahme_produktion = NULL")
+            Query(Prod, "UPDATE uebernahme_status SET naechster_lauf = @p0", Due)
+            Assert.True(WaitFor(Function() Mails().Select("typ = 2").Length = 1))
         Finally
             EndService(service)
         End Try

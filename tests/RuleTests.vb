@@ -22,6 +22,11 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub GetVorlagen_DatabaseError_ReachesTheCaller()
+        Assert.Throws(Of SqlException)(Sub() Call New TemplateTransfer(Int.Replace("vorlagen_int", "fehlt"), Prod).Get_Vorlagen())
+    End Sub
+
+    <Fact>
     Public Sub Import_EmptyFile_IsJournalledAndNotCounted()
         Reset(3600000, Due)
         AddTemplate(80, "leer.docx", {})
@@ -56,5 +61,13 @@ Public Class RuleTests
         Journal.Init()
         Assert.False(New TemplateDatabase(Int, Prod.Replace("vorlagen_prod", "fehlt")).Check_Run())
         Assert.Contains("Fehler Check_Run: ", Journal.RunJournal)
+    End Sub
+
+    <Fact>
+    Public Sub SaveJournalAndNextRunDate_AnswerTrueWhenDone()
+        Reset(3600000, Due)
+        Dim db As New TemplateDatabase(Int, Prod)
+        Assert.True(db.Save_Journal())
+        Assert.True(db.Set_Next_RunDate())
     End Sub
 End Class

@@ -58,6 +58,7 @@ Public Class BELMELIN
 
     End Sub
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)> _
     Private Sub Verarbeiten(Optional ByVal ExpressUser As String = "")
         ' Tells the interval check not to stop or start CheckTimer while a run is in progress.
         timerstopped = True
@@ -134,6 +135,7 @@ Public Class BELMELIN
 
     End Sub
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)> _
     Private Sub CheckTimerIntervall_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles CheckTimerIntervall.Elapsed
 
         Try
@@ -168,7 +170,9 @@ Public Class BELMELIN
 
             Check_Express()
 
-        Catch
+        Catch ex As Exception
+            PrintOut("Fehler Intervallprüfung: " & ex.Message)
+            CheckTimerIntervall.Start()
         End Try
 
     End Sub

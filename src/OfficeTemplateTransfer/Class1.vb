@@ -39,39 +39,42 @@ Public Class TemplateTransfer
         ' File number 1 is shared by the export, check and import methods, so they must run one
         ' after another. Output mode overwrites the previous exchange file.
         FileOpen(1, Vorlagenverzeichnis & "\uebernahme.txt", OpenMode.Output)
-        PrintLine(1, "Vorlagenübernahme Produktion: " & Now)
-        x = 0
-        For Each r As DataRow In Vorlagen.Rows
+        Try
+            PrintLine(1, "Vorlagenübernahme Produktion: " & Now)
+            x = 0
+            For Each r As DataRow In Vorlagen.Rows
 
-            cls.iOffice_vorlage_dateinr = CInt(r("dateinr"))
-            Freigaben = cls.SelectOne
+                cls.iOffice_vorlage_dateinr = CInt(r("dateinr"))
+                Freigaben = cls.SelectOne
 
-            If cls.bFreigegeben.Value Then
+                If cls.bFreigegeben.Value Then
 
-                Vorlagendatei = Get_From_DB(r("dateinr"), Vorlagenverzeichnis & "\")
-                Dim nranwendung As String = get_anwendungnr(Vorlagendatei)
+                    Vorlagendatei = Get_From_DB(r("dateinr"), Vorlagenverzeichnis & "\")
+                    Dim nranwendung As String = get_anwendungnr(Vorlagendatei)
 
-                nr = Vorlagendatei.LastIndexOf("\")
-                ' Keeps only the file name. For example, "C:\V\a.docx" has its last "\" at index 4
-                ' and length 11, so Right(...,6) gives "a.docx".
-                Vorlagendatei = Right(Vorlagendatei, Len(Vorlagendatei) - (nr + 1))
+                    nr = Vorlagendatei.LastIndexOf("\")
+                    ' Keeps only the file name. For example, "C:\V\a.docx" has its last "\" at index 4
+                    ' and length 11, so Right(...,6) gives "a.docx".
+                    Vorlagendatei = Right(Vorlagendatei, Len(Vorlagendatei) - (nr + 1))
 
-                cls.daUebernahme_produktion = Now
-                conn.OpenConnection()
-                ' Debug is compared as the string "False". Any other value skips the database
-                ' write but still lists the template.
-                If My.Settings.Debug = "False" Then cls.Update()
-                conn.CloseConnection(True)
+                    cls.daUebernahme_produktion = Now
+                    conn.OpenConnection()
+                    ' Debug is compared as the string "False". Any other value skips the database
+                    ' write but still lists the template.
+                    If My.Settings.Debug = "False" Then cls.Update()
+                    conn.CloseConnection(True)
 
-                ' Exchange line layout after the leading nr: approval date, approved-by, Mutierer,
-                ' changed date, file name, application number, DokVersion. Import reads these by
-                ' position (obj(0) to obj(7)), so the field order here must stay in step.
-                Vorlagendatei = cls.daFragabe_am.ToString & "|" & cls.iFreigabe_durch.ToString & "|" & cls.iMutierer.ToString & "|" & cls.daMutiert_am.ToString & "|" & Vorlagendatei & "|" & nranwendung & "|" & r("DokVersion").ToString
-                PrintLine(1, Trim(Str(r("nr")) & "|" & Vorlagendatei))
-            End If
-        Next
+                    ' Exchange line layout after the leading nr: approval date, approved-by, Mutierer,
+                    ' changed date, file name, application number, DokVersion. Import reads these by
+                    ' position (obj(0) to obj(7)), so the field order here must stay in step.
+                    Vorlagendatei = cls.daFragabe_am.ToString & "|" & cls.iFreigabe_durch.ToString & "|" & cls.iMutierer.ToString & "|" & cls.daMutiert_am.ToString & "|" & Vorlagendatei & "|" & nranwendung & "|" & r("DokVersion").ToString
+                    PrintLine(1, Trim(Str(r("nr")) & "|" & Vorlagendatei))
+                End If
+            Next
 
-        FileClose(1)
+        Finally
+            FileClose(1)
+        End Try
         cls.Dispose()
     End Sub
     Private Function get_anwendungnr(ByVal dokumentname As String) As Integer
@@ -142,6 +145,7 @@ Public Class TemplateTransfer
             out.Write(b_array, 0, upperBound + 1)
             out.Close()
             out = Nothing
+            cn.Close()
 
             Return file
 
@@ -171,26 +175,29 @@ Public Class TemplateTransfer
 
         vorlagen = ""
         FileOpen(1, Vorlagenverzeichnis & "\uebernahme.txt", OpenMode.Input)
-        ' Skips the header line written by Export_Vorlagen, so only template lines are checked.
-        Input(1, datensatz)
+        Try
+            ' Skips the header line written by Export_Vorlagen, so only template lines are checked.
+            datensatz = LineInput(1)
 
-        Do While Not EOF(1)
-            Input(1, datensatz)
-            obj = Split(datensatz, "|")
-            cls.iOffice_vorlagenr = CInt(obj(0))
-            tb = cls.SelectOne()
+            Do While Not EOF(1)
+                datensatz = LineInput(1)
+                obj = Split(datensatz, "|")
+                cls.iOffice_vorlagenr = CInt(obj(0))
+                tb = cls.SelectOne()
 
-            ' Collects the numbers missing in production. If any are missing, the method returns
-            ' False.
-            If tb.Rows.Count = 0 Then
-                If vorlagen <> "" Then vorlagen += ", "
+                ' Collects the numbers missing in production. If any are missing, the method returns
+                ' False.
+                If tb.Rows.Count = 0 Then
+                    If vorlagen <> "" Then vorlagen += ", "
 
-                vorlagen += Trim(obj(0))
-            End If
+                    vorlagen += Trim(obj(0))
+                End If
 
-        Loop
-        cls.Dispose()
-        FileClose(1)
+            Loop
+            cls.Dispose()
+        Finally
+            FileClose(1)
+        End Try
 
         If Len(vorlagen) > 0 Then
             Journal.Insert_RunJOurnal("Vorlagen nicht vorhandne: " & vorlagen)
@@ -213,86 +220,89 @@ Public Class TemplateTransfer
         Dim x As Integer = 0
 
         FileOpen(1, Vorlagenverzeichnis & "\uebernahme.txt", OpenMode.Input)
-        ' Skips the header line; every following line is one template record.
-        Input(1, datensatz)
-        Do While Not EOF(1)
-            Input(1, datensatz)
-            obj = Split(datensatz, "|")
+        Try
+            ' Skips the header line; every following line is one template record.
+            datensatz = LineInput(1)
+            Do While Not EOF(1)
+                datensatz = LineInput(1)
+                obj = Split(datensatz, "|")
 
-            cls.iOffice_vorlage_dateinr = CInt(obj(0))
-            vorlage_record = cls.SelectOne
+                cls.iOffice_vorlage_dateinr = CInt(obj(0))
+                vorlage_record = cls.SelectOne
 
-            If My.Settings.Debug = "False" Then
+                If My.Settings.Debug = "False" Then
 
-                If vorlage_record.Rows.Count = 0 Then
+                    If vorlage_record.Rows.Count = 0 Then
 
-                    cls.iOffice_vorlage_dateinr = CInt(obj(0))
+                        cls.iOffice_vorlage_dateinr = CInt(obj(0))
 
-                    cls.bAktiv = True
-                    cls.bFreigegeben = True
+                        cls.bAktiv = True
+                        cls.bFreigegeben = True
 
-                    cls.daFragabe_am = CDate(obj(1))
-                    cls.daMutiert_am = CDate(obj(4))
-                    cls.daUebernahme_produktion = Now
-                    cls.iFreigabe_durch = CInt(obj(2))
-                    cls.iMutierer = 9998
-                    cls.iOffice_vorlagenr = cls.iOffice_vorlage_dateinr
-                    cls.sDateiname = CStr(obj(5))
-                    Try
-                        anwendungnr = obj(6)
-                    Catch ex As Exception
-                        anwendungnr = -1
-                    End Try
-                    conn.OpenConnection()
-                    cls.Insert()
+                        cls.daFragabe_am = CDate(obj(1))
+                        cls.daMutiert_am = CDate(obj(4))
+                        cls.daUebernahme_produktion = Now
+                        cls.iFreigabe_durch = CInt(obj(2))
+                        cls.iMutierer = 9998
+                        cls.iOffice_vorlagenr = cls.iOffice_vorlage_dateinr
+                        cls.sDateiname = CStr(obj(5))
+                        Try
+                            anwendungnr = obj(6)
+                        Catch ex As Exception
+                            anwendungnr = -1
+                        End Try
+                        conn.OpenConnection()
+                        cls.Insert()
 
-                    conn.CloseConnection(True)
-                Else
+                        conn.CloseConnection(True)
+                    Else
 
-                    cls.bAktiv = True
-                    cls.bFreigegeben = True
-                    cls.daFragabe_am = CDate(obj(1))
-                    cls.daMutiert_am = CDate(obj(4))
-                    cls.daUebernahme_produktion = Now
-                    cls.iFreigabe_durch = CInt(obj(2))
-                    cls.iMutierer = 9998
-                    cls.iOffice_vorlagenr = cls.iOffice_vorlage_dateinr
-                    cls.sDateiname = CStr(obj(5))
-                    Try
-                        anwendungnr = obj(6)
-                    Catch ex As Exception
-                        anwendungnr = -1
-                    End Try
-                    conn.OpenConnection()
-                    cls.Update()
-                    'Version Hinzufügen
+                        cls.bAktiv = True
+                        cls.bFreigegeben = True
+                        cls.daFragabe_am = CDate(obj(1))
+                        cls.daMutiert_am = CDate(obj(4))
+                        cls.daUebernahme_produktion = Now
+                        cls.iFreigabe_durch = CInt(obj(2))
+                        cls.iMutierer = 9998
+                        cls.iOffice_vorlagenr = cls.iOffice_vorlage_dateinr
+                        cls.sDateiname = CStr(obj(5))
+                        Try
+                            anwendungnr = obj(6)
+                        Catch ex As Exception
+                            anwendungnr = -1
+                        End Try
+                        conn.OpenConnection()
+                        cls.Update()
+                        'Version Hinzufügen
 
-                    Try
-                        ' If the line has no eighth field, the exception is swallowed and no
-                        ' version is written.
-                        If obj(7) <> "" Then
-                            Dim db As New TemplateDatabase(conn_int, conn_prod)
+                        Try
+                            ' If the line has no eighth field, the exception is swallowed and no
+                            ' version is written.
+                            If obj(7) <> "" Then
+                                Dim db As New TemplateDatabase(conn_int, conn_prod)
 
-                            db.update_version(cls.iOffice_vorlagenr.ToString, obj(7))
-                        End If
-                    Catch ex As Exception
+                                db.update_version(cls.iOffice_vorlagenr.ToString, obj(7))
+                            End If
+                        Catch ex As Exception
 
-                    End Try
-                    conn.CloseConnection(True)
+                        End Try
+                        conn.CloseConnection(True)
+                    End If
                 End If
-            End If
 
-            ' This runs whether or not Debug is set. In Debug mode Save_Vorlage_To_Db_Import
-            ' returns True, so x counts every listed line.
-            If Save_Vorlage_To_Db_Import(Vorlagenverzeichnis + "\" + obj(5), cls.iOffice_vorlage_dateinr.Value) Then x = x + 1
+                ' This runs whether or not Debug is set. In Debug mode Save_Vorlage_To_Db_Import
+                ' returns True, so x counts every listed line.
+                If Save_Vorlage_To_Db_Import(Vorlagenverzeichnis + "\" + obj(5), cls.iOffice_vorlage_dateinr.Value) Then x = x + 1
 
 
-            If anwendungnr <> -1 Then update_applikation(obj(0), anwendungnr)
-            Journal.Insert_Uebernahmejournal(obj(0) + " - " + obj(5))
-        Loop
-        vorlage_record.Dispose()
-        cls.Dispose()
-        FileClose(1)
+                If anwendungnr <> -1 Then update_applikation(obj(0), anwendungnr)
+                Journal.Insert_Uebernahmejournal(obj(0) + " - " + obj(5))
+            Loop
+            vorlage_record.Dispose()
+            cls.Dispose()
+        Finally
+            FileClose(1)
+        End Try
         Journal.Insert_RunJOurnal("Anzahl importierte Vorlagen: " & Str(x))
         Return x
 
@@ -310,7 +320,8 @@ Public Class TemplateTransfer
             cn2.Open()
             cm2.ExecuteNonQuery()
             cn2.Close()
-        Catch
+        Catch ex As Exception
+            Journal.Insert_RunJOurnal("Fehler update_applikation: " & ex.Message)
         End Try
 
     End Sub
@@ -359,8 +370,10 @@ Public Class TemplateTransfer
                 row(2) = b_array
                 row(10) = file
                 da.Update(ds, "docs")
+                cn.Close()
                 Return True
             Catch ex As Exception
+                cn.Close()
                 Journal.Insert_RunJOurnal("Fehler Save_Vorlage:" & ex.Message)
                 Return False
             End Try
@@ -369,7 +382,7 @@ Public Class TemplateTransfer
         Catch ex As Exception
             Journal.Insert_RunJOurnal("Fehler Save_Vorlage:" & ex.Message)
         End Try
-        End
+        Return False
     End Function
 
 

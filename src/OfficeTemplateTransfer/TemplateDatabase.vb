@@ -62,6 +62,7 @@ Public Class TemplateDatabase
         Finally
             Command.Dispose()
             dataAdapter.Dispose()
+            Connection_Prod.Close()
         End Try
 
     End Function
@@ -81,12 +82,12 @@ Public Class TemplateDatabase
 
             Command.Parameters.Add(New SqlParameter("@Fnkt", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, 2))
             ' The connection is not opened here. Fill opens a closed connection itself and closes
-            ' it again afterwards. After an exception the function returns Nothing.
+            ' it again afterwards. An exception is passed on to the caller.
             dataAdapter.Fill(dataTable)
 
             Return dataTable
         Catch ex As Exception
-
+            Throw
         Finally
             Command.Dispose()
             dataAdapter.Dispose()
@@ -121,7 +122,7 @@ Public Class TemplateDatabase
             Return Command.Parameters("@result").Value
 
         Catch ex As Exception
-
+            Throw
         Finally
             Command.Dispose()
             dataAdapter.Dispose()
@@ -159,7 +160,7 @@ Public Class TemplateDatabase
             Expressuser = Command.Parameters("@result").Value
 
         Catch ex As Exception
-
+            Throw
         Finally
             Command.Dispose()
             dataAdapter.Dispose()
@@ -238,6 +239,7 @@ Public Class TemplateDatabase
 
             Connection_Prod.Open()
             Command.ExecuteNonQuery()
+            Return True
 
         Catch ex As Exception
             Journal.Insert_RunJOurnal("Fehler Check_Run: " + ex.Message)
@@ -276,6 +278,7 @@ Public Class TemplateDatabase
 
             Connection_Prod.Open()
             Command.ExecuteNonQuery()
+            Return True
 
         Catch ex As Exception
             Journal.Insert_RunJOurnal("Fehler Check_Run: " + ex.Message)
@@ -319,12 +322,12 @@ Public Class TemplateDatabase
 
             Connection_Prod.Open()
             Command.ExecuteNonQuery()
-            ' After an exception the function returns Nothing. The connection is closed in Finally
-            ' in both cases.
+            ' An exception is passed on to the caller. The connection is closed in Finally in both
+            ' cases.
             Return Command.Parameters("@result").Value
 
         Catch ex As Exception
-
+            Throw
         Finally
             Command.Dispose()
             dataAdapter.Dispose()

@@ -66,7 +66,7 @@ BEGIN
     WHEN 4 THEN
         INSERT INTO uebernahme_journal (laufjournal, uebernahmejournal) VALUES (param1, param2);
     WHEN 6, 7 THEN
-        INSERT INTO mail_ausgang (typ, anzahl, inhalt) VALUES (fnkt - 5, param1::int, param2);
+        INSERT INTO mail_ausgang (typ, anzahl, inhalt) VALUES (fnkt - 5, param1::int, param2) RETURNING id::text INTO result;
     WHEN 20 THEN
         SELECT express_user INTO result FROM uebernahme_status FOR UPDATE;
         UPDATE uebernahme_status SET express_user = '', express_lauf = express_lauf OR result <> '';

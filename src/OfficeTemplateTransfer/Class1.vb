@@ -370,12 +370,12 @@ Public Class TemplateTransfer
                 row(2) = b_array
                 row(10) = file
                 da.Update(ds, "docs")
-                cn.Close()
                 Return True
             Catch ex As Exception
-                cn.Close()
                 Journal.Insert_RunJOurnal("Fehler Save_Vorlage:" & ex.Message)
                 Return False
+            Finally
+                cn.Close()
             End Try
 
 

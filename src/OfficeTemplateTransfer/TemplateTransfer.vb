@@ -1,5 +1,5 @@
 Imports System.IO
-Imports OfficeTemplateTransfer.peltaTo
+Imports OfficeTemplateTransfer.peltato
 Imports OfficeTemplateTransfer.edokakernel
 Imports System.Data.SqlClient
 Namespace OfficeTemplateTransfer
@@ -210,7 +210,7 @@ Public Class TemplateTransfer
     Public Function Import_Vorlagen() As Integer
 
         conn.sConnectionString = conn_prod
-        Dim cls As New peltaTo.clsOffice_Vorlage_Datei
+        Dim cls As New peltato.clsOffice_Vorlage_Datei
         Dim anwendungnr As Integer
         Dim vorlage_record As New DataTable
 

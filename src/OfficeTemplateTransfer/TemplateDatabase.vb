@@ -97,8 +97,6 @@ Public Class TemplateDatabase
 
     Public Function Get_TimerIntervall() As String
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -125,7 +123,6 @@ Public Class TemplateDatabase
             Throw
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try
@@ -138,8 +135,6 @@ Public Class TemplateDatabase
     ''' </summary>
     Public Function Check_Express(ByRef Express As String, ByRef Expressuser As String)
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -163,7 +158,6 @@ Public Class TemplateDatabase
             Throw
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try
@@ -174,8 +168,6 @@ Public Class TemplateDatabase
     ''' </summary>
     Public Function Check_Run() As Boolean
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -206,7 +198,6 @@ Public Class TemplateDatabase
             Return False
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try
@@ -218,8 +209,6 @@ Public Class TemplateDatabase
     ''' </summary>
     Public Function Save_Journal() As Boolean
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -247,7 +236,6 @@ Public Class TemplateDatabase
             Return False
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try
@@ -259,8 +247,6 @@ Public Class TemplateDatabase
     ''' </summary>
     Public Function Set_Next_RunDate() As Boolean
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -286,7 +272,6 @@ Public Class TemplateDatabase
             Return False
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try
@@ -299,8 +284,6 @@ Public Class TemplateDatabase
     ''' </summary>
     Public Function SendMail(Typ As Integer, counter As Integer, inhalt As String) As String
         Dim Command As SqlCommand = New SqlCommand()
-        Dim dataTable As New DataTable
-        Dim dataAdapter As New SqlDataAdapter(Command)
 
 
         Try
@@ -330,7 +313,6 @@ Public Class TemplateDatabase
             Throw
         Finally
             Command.Dispose()
-            dataAdapter.Dispose()
             Connection_Prod.Close()
 
         End Try

@@ -139,14 +139,14 @@ Public Class BELMELIN
     Private Sub CheckTimerIntervall_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles CheckTimerIntervall.Elapsed
 
         Try
-            Dim a_Killzeit As Integer = CInt(db.Get_TimerIntervall)
+            Dim db_interval As Integer = CInt(db.Get_TimerIntervall)
 
             Dim t_interval As Integer
 
             t_interval = CInt(CheckTimer.Interval)
 
             ' Interval unchanged in the database, so only look for an express request.
-            If a_Killzeit = t_interval Then
+            If db_interval = t_interval Then
                 Check_Express()
                 Exit Sub
             End If
@@ -159,7 +159,7 @@ Public Class BELMELIN
 
             ' System.Timers.Timer rejects intervals of zero or less; the old interval then stays.
             Try
-                CheckTimer.Interval = a_Killzeit
+                CheckTimer.Interval = db_interval
             Catch
             End Try
 
@@ -181,10 +181,10 @@ Public Class BELMELIN
 
         ' Paused so a long express run is not polled again before it ends.
         CheckTimerIntervall.Stop()
-        Dim ex As String
+        Dim express As String
         Dim user As String
 
-        db.Check_Express(ex, user)
+        db.Check_Express(express, user)
 
 
         If user <> "" Then

@@ -29,9 +29,7 @@ Public Class TemplateTransfer
         Journal.Insert_RunJOurnal("Export Vorlagen")
         conn.sConnectionString = conn_int
 
-        Dim Freigaben As New DataTable
         Dim nr As Integer
-        Dim x As Integer
         Dim Vorlagendatei As String
         Dim cls As New clsOffice_Vorlage_Datei
 
@@ -41,11 +39,10 @@ Public Class TemplateTransfer
         FileOpen(1, Vorlagenverzeichnis & "\uebernahme.txt", OpenMode.Output)
         Try
             PrintLine(1, "Vorlagenübernahme Produktion: " & Now)
-            x = 0
             For Each r As DataRow In Vorlagen.Rows
 
                 cls.iOffice_vorlage_dateinr = CInt(r("dateinr"))
-                Freigaben = cls.SelectOne
+                cls.SelectOne()
 
                 If cls.bFreigegeben.Value Then
 

@@ -341,9 +341,9 @@ Public Class TemplateTransfer
             Dim img As New FileStream(dokumentname, FileMode.OpenOrCreate, FileAccess.Read)
 
             Dim b_array(img.Length - 1) As Byte
-            Dim dsize As New IO.FileInfo(dokumentname)
+            Dim info As New IO.FileInfo(dokumentname)
 
-            file = dsize.Name
+            file = info.Name
             Try
 
                 img.Read(b_array, 0, img.Length)
